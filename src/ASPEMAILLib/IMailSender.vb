@@ -13,12 +13,12 @@ Namespace ASPEMAILLib
         ''' Calls bind by DispId, so each ID must match the component's; Path is a VARIANT and may
         ''' be left out.
         ''' </summary>
-        <DispId(1)> Function Send(<[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> ByVal Path As Object) As Boolean
+        <DispId(1)> Function Send(<[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> Optional ByVal Path As Object = Nothing) As Boolean
         <DispId(3)> Property Host() As <MarshalAs(UnmanagedType.BStr)> String
         <DispId(5)> Property From() As <MarshalAs(UnmanagedType.BStr)> String
         <DispId(7)> Property Body() As <MarshalAs(UnmanagedType.BStr)> String
         <DispId(8)> Property Subject() As <MarshalAs(UnmanagedType.BStr)> String
-        <DispId(9)> Sub AddAddress(<[In](), MarshalAs(UnmanagedType.BStr)> ByVal Address As String, <[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> ByVal Name As Object)
+        <DispId(9)> Sub AddAddress(<[In](), MarshalAs(UnmanagedType.BStr)> ByVal Address As String, <[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> Optional ByVal Name As Object = Nothing)
         <DispId(15)> Property IsHTML() As Integer
 #End Region
     End Interface

@@ -38,7 +38,6 @@ Public Class clsLog4Net
 
         Dim sqlcon As String = ConfigurationManager.ConnectionStrings("ConDB_APS").ConnectionString
         Dim intReturn As Integer
-        Dim db As New clsDBcalls
         Dim sqlstmt As String
 
         ' The quote-doubled text is also what reaches the file fallback, so each quote appears
@@ -47,7 +46,11 @@ Public Class clsLog4Net
         sqlstmt = "usp_EAI_Logger '" & ConfigurationManager.AppSettings("logger") & "', '" & mode & "', '" & Message & "'"
 
         Try
-            intReturn = db.funRunUSP(sqlcon, sqlstmt)
+            ' Its own connection, not clsDBcalls, whose failures log here again.
+            Using conn As New SqlClient.SqlConnection(sqlcon)
+                conn.Open()
+                intReturn = New SqlClient.SqlCommand(sqlstmt, conn).ExecuteNonQuery()
+            End Using
         Catch ex As Exception
             ' The database failure is not rethrown, so logging never surfaces an error to callers.
             LogToFile(Message, mode)

@@ -90,14 +90,14 @@ Public Class clsSFTP
     Public Sub SetServerConnection(ByVal protocolConnFormat As ProtocolConnectionFormat)
 
         Select Case protocolConnFormat
-            Case ProtocolConnectionFormat.TypeUsernamePasswordPgpHostKey
+            Case ProtocolConnectionFormat.SFTPWithHostKey
                 _serverConnection = "sftp://" & Username & ":" & Password & "@" & Host & "  -hostkey=""" & HostKey & """"
-            Case ProtocolConnectionFormat.TypeUsernamePassword
+            Case ProtocolConnectionFormat.SFTPNoHostKey
                 _serverConnection = "sftp://" & Username & ":" & Password & "@" & Host
-            Case ProtocolConnectionFormat.TypeUsername
+            Case ProtocolConnectionFormat.SFTPNoPasswordNoHostkey
                 _serverConnection = "sftp://" & Username & "@" & Host
             ' In this format HostKey is passed as a private key file, not as a host key.
-            Case ProtocolConnectionFormat.TypeUsernamePgpHostKey
+            Case ProtocolConnectionFormat.SFTPWithPrivatekey
                 _serverConnection = "sftp://" & Username & "@" & Host & "  -privatekey=""" & HostKey & """"
         End Select
 

@@ -33,13 +33,13 @@ Public Interface _Workbook
     ''' </summary>
     <System.Runtime.InteropServices.LCIDConversion(3)> _
     <System.Runtime.InteropServices.DispId(277)> _
-    Sub Close(<System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> ByVal SaveChanges As Object, <System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> ByVal Filename As Object, <System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> ByVal RouteWorkbook As Object)
+    Sub Close(<System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> Optional ByVal SaveChanges As Object = Nothing, <System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> Optional ByVal Filename As Object = Nothing, <System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> Optional ByVal RouteWorkbook As Object = Nothing)
     ''' <summary>
     ''' The locale ID goes after Filename, the single argument.
     ''' </summary>
     <System.Runtime.InteropServices.LCIDConversion(1)> _
     <System.Runtime.InteropServices.DispId(175)> _
-    Sub SaveCopyAs(<System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> ByVal Filename As Object)
+    Sub SaveCopyAs(<System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> Optional ByVal Filename As Object = Nothing)
 End Interface
 #End Region
 
@@ -53,7 +53,7 @@ Public Interface Workbooks
     ''' </summary>
     <System.Runtime.InteropServices.LCIDConversion(1)> _
     <System.Runtime.InteropServices.DispId(181)> _
-    Function Add(<System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> ByVal Template As Object) As <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Interface])> Workbook
+    Function Add(<System.Runtime.InteropServices.[In](), System.Runtime.InteropServices.Optional(), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Struct])> Optional ByVal Template As Object = Nothing) As <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.[Interface])> Workbook
     ''' <summary>
     ''' DispId 0 makes this the default member, so Workbooks(index) works with either a position or
     ''' a name.

@@ -1,0 +1,60 @@
+Imports System.Configuration
+Imports System.Data.SqlClient
+Imports System.IO
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' Starts the SQL Server stand-in on a new database file for the tests of the "Database" collection;
+' outside that collection nothing listens at ConDB_APS, so the database is unreachable there.
+Public Class DatabaseFixture
+    Implements IDisposable
+
+    Private ReadOnly _server As Process
+
+    Public Sub New()
+        Dim dbFile As String = Path.GetTempFileName()
+        _server = Process.Start(New ProcessStartInfo("mono", "SqlServer.exe 14331 " & dbFile) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        _server.StandardOutput.ReadLine()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _server.Kill()
+        _server.WaitForExit()
+        SqlConnection.ClearAllPools()
+    End Sub
+End Class
+
+<CollectionDefinition("Database")>
+Public Class DatabaseCollection
+    Implements ICollectionFixture(Of DatabaseFixture)
+End Class
+
+Public Module Helpers
+
+    ' Runs a statement on ConDB_APS with its values bound as @p0, @p1, ... and returns the first value.
+    Public Function Sql(ByVal text As String, ByVal ParamArray values() As Object) As Object
+        Using conn As New SqlConnection(ConfigurationManager.ConnectionStrings("ConDB_APS").ConnectionString)
+            conn.Open()
+            Dim cmd As New SqlCommand(text, conn)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ' The daily file that clsLog4Net.LogToFile appends to.
+    Public Function LogFileText() As String
+        Directory.CreateDirectory("logs")
+        Dim name As String = Path.Combine("logs", "EAI_" & Format(Now, "yyMMdd") & ".log")
+        Return If(File.Exists(name), File.ReadAllText(name), "")
+    End Function
+
+    Public Sub SetAppSetting(ByVal key As String, ByVal value As String)
+        Dim config As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
+        config.AppSettings.Settings(key).Value = value
+        config.Save()
+        ConfigurationManager.RefreshSection("appSettings")
+    End Sub
+End Module

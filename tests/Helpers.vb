@@ -51,10 +51,12 @@ Public Module Helpers
         Return If(File.Exists(name), File.ReadAllText(name), "")
     End Function
 
+    ' Mono builds ConfigurationManager.AppSettings anew from its loaded configuration at each call and
+    ' never reloads the file, so the tests change the loaded configuration itself.
     Public Sub SetAppSetting(ByVal key As String, ByVal value As String)
-        Dim config As Configuration = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Instance
+        Dim system As Object = GetType(ConfigurationManager).GetField("configSystem", flags).GetValue(Nothing)
+        Dim config As Configuration = CType(system.GetType().GetProperty("Configuration", flags).GetValue(system), Configuration)
         config.AppSettings.Settings(key).Value = value
-        config.Save()
-        ConfigurationManager.RefreshSection("appSettings")
     End Sub
 End Module

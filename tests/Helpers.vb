@@ -16,6 +16,8 @@ Public Class DatabaseFixture
         Dim dbFile As String = Path.GetTempFileName()
         _server = Process.Start(New ProcessStartInfo("mono", "SqlServer.exe 14331 " & dbFile) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         _server.StandardOutput.ReadLine()
+        ' Failed opens from the tests run before leave the pool refusing at once for a while.
+        SqlConnection.ClearAllPools()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -46,8 +48,7 @@ Public Module Helpers
 
     ' The daily file that clsLog4Net.LogToFile appends to.
     Public Function LogFileText() As String
-        Directory.CreateDirectory("logs")
-        Dim name As String = Path.Combine("logs", "EAI_" & Format(Now, "yyMMdd") & ".log")
+        Dim name As String = "EAI_" & Format(Now, "yyMMdd") & ".log"
         Return If(File.Exists(name), File.ReadAllText(name), "")
     End Function
 

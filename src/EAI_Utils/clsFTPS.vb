@@ -206,6 +206,8 @@ Public Class clsFTPS
             stRemote.Close()
             ftpResp = ftpReq.GetResponse
 
+            Return True
+
         Catch ex As UriFormatException
             Throw
         Catch ex As Exception
@@ -249,7 +251,7 @@ Public Class clsFTPS
             ' Names are kept in the order the server lists them.
             While (Not (sLine Is Nothing))
                 iPos = iPos + 1
-                ReDim Preserve strData(iPos)
+                ReDim Preserve strData(iPos - 1)
                 strData(iPos - 1) = sLine
                 Console.WriteLine(sLine)
                 sLine = reader.ReadLine

@@ -36,7 +36,7 @@ Public Class NetworkTests
         Assert.Equal("POST /post application/x-www-form-urlencoded  x=1", http.funSendHTTPRequest("http://127.0.0.1:18080/post", "x=1", "POST", "", ""))
         Assert.Null(http.funSendHTTPRequest("http://127.0.0.1:18080/fail", "", "GET"))
         Assert.Contains(" - [ERROR] - Error on HTTP request: ", LogFileText())
-        server.Wait()
+        server.Wait(5000)
     End Sub
 
     <Fact>

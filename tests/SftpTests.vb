@@ -49,4 +49,17 @@ Public Class SftpTests
         clsSFTP.WriteLog("sftp_test.log", "sent a.txt")
         Assert.Contains("sent a.txt", File.ReadAllText("C:/eai/logs/sftp_test.log"))
     End Sub
+    <Fact>
+    Public Sub TransfersCheckTheirPathsAndStartTheBatch()
+        Directory.CreateDirectory("sftp/transfer/Scripts")
+        Dim sftp As New clsSFTP(ProtocolConnectionFormat.SFTPNoHostKey, "host", "user", "pw", "/in/", "C:\out\", "sftp\transfer\winscp.com", 0, 0)
+        sftp.UploadFile("C:\out\my file.txt")
+        sftp.UploadFile("C:\out\a" & vbLf & "b.txt")
+        sftp.DownloadFiles({"a.txt", "..\b.txt"}, True, True)
+        Dim log As String = LogFileText()
+        ' The batch file needs Windows; here its start fails and is logged.
+        Assert.Matches("~SFTP ShellRun .*Upload[0-9a-f-]{36}\.bat", log)
+        Assert.Contains("~ClsSFTP UploadFilePath contains control characters: C:\out\a b.txt", log)
+        Assert.Contains("~ClsSFTP DownloadFiles skipped file name: ..\b.txt", log)
+    End Sub
 End Class

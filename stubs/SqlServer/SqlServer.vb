@@ -133,20 +133,20 @@ Module SqlServer
 
     ' A procedure called by name, or sp_executesql with @stmt and the values by name.
     Private Function Rpc(ByVal message() As Byte) As Byte()
-        Dim r As New BinaryReader(New MemoryStream(message), Encoding.Unicode)
-        r.ReadBytes(r.ReadInt32() - 4)
-        Dim nameLength As Integer = r.ReadUInt16()
-        Dim name As String = If(nameLength = &HFFFF, If(r.ReadUInt16() = 10, "sp_executesql", ""), New String(r.ReadChars(nameLength)))
-        r.ReadUInt16()
-        ' A parameter sent without a name is keyed by its position.
-        Dim values As New List(Of KeyValuePair(Of String, Object))
-        While r.BaseStream.Position < r.BaseStream.Length
-            Dim paramName As String = New String(r.ReadChars(r.ReadByte()))
-            r.ReadByte()
-            values.Add(New KeyValuePair(Of String, Object)(If(paramName = "", CStr(values.Count), paramName), ReadValue(r)))
-        End While
         Dim w As New TokenWriter()
         Try
+            Dim r As New BinaryReader(New MemoryStream(message), Encoding.Unicode)
+            r.ReadBytes(r.ReadInt32() - 4)
+            Dim nameLength As Integer = r.ReadUInt16()
+            Dim name As String = If(nameLength = &HFFFF, If(r.ReadUInt16() = 10, "sp_executesql", ""), New String(r.ReadChars(nameLength)))
+            r.ReadUInt16()
+            ' A parameter sent without a name is keyed by its position.
+            Dim values As New List(Of KeyValuePair(Of String, Object))
+            While r.BaseStream.Position < r.BaseStream.Length
+                Dim paramName As String = New String(r.ReadChars(r.ReadByte()))
+                r.ReadByte()
+                values.Add(New KeyValuePair(Of String, Object)(If(paramName = "", CStr(values.Count), paramName), ReadValue(r)))
+            End While
             If name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
                 Execute(CStr(values(0).Value), values.Skip(2).ToDictionary(Function(p) p.Key, Function(p) p.Value), w, &HFF)
             Else
@@ -173,13 +173,10 @@ Module SqlServer
                 Select Case True
                     Case size = 0 : Return DBNull.Value
                     Case type = &H6D : Return If(size = 4, BitConverter.ToSingle(data, 0), BitConverter.ToDouble(data, 0))
-                    Case Else
-                        Dim value As Long = 0
-                        For i As Integer = size - 1 To 0 Step -1
-                            value = (value << 8) Or data(i)
-                        Next
-                        If size < 8 AndAlso (data(size - 1) And &H80) <> 0 AndAlso type = &H26 Then value -= 1L << (size * 8)
-                        Return value
+                    Case size = 1 : Return CLng(data(0))
+                    Case size = 2 : Return CLng(BitConverter.ToInt16(data, 0))
+                    Case size = 4 : Return CLng(BitConverter.ToInt32(data, 0))
+                    Case Else : Return BitConverter.ToInt64(data, 0)
                 End Select
             Case &HE7, &HA7, &HEF, &HAF
                 Dim maxLength As Integer = r.ReadUInt16()

@@ -150,7 +150,9 @@ Module SqlServer
             If name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
                 Execute(CStr(values(0).Value), values.Skip(2).ToDictionary(Function(p) p.Key, Function(p) p.Value), w, &HFF)
             Else
-                CallProcedure(name, values.ToDictionary(Function(p) p.Key, Function(p) p.Value, StringComparer.OrdinalIgnoreCase), w, &HFF)
+                Dim definition() As String = ProcedureDefinition(name)
+                If definition Is Nothing Then Throw New ArgumentException("Could not find stored procedure '" & name & "'.")
+                CallProcedure(definition, values.ToDictionary(Function(p) p.Key, Function(p) p.Value, StringComparer.OrdinalIgnoreCase), w, &HFF)
             End If
             w.Write(CByte(&H79))
             w.Write(0)
@@ -206,12 +208,13 @@ Module SqlServer
     ' follow; any other text runs in SQLite with the parameters bound by name.
     Private Sub Execute(ByVal text As String, ByVal values As Dictionary(Of String, Object), ByVal w As TokenWriter, ByVal doneToken As Byte)
         Dim procCall As Match = Regex.Match(text, "^\s*(?:EXEC(?:UTE)?\s+)?\[?(\w+)\]?(?:\s+|$)", RegexOptions.IgnoreCase)
-        If procCall.Success AndAlso ProcedureDefinition(procCall.Groups(1).Value) IsNot Nothing Then
+        Dim definition() As String = If(procCall.Success, ProcedureDefinition(procCall.Groups(1).Value), Nothing)
+        If definition IsNot Nothing Then
             Dim args As New Dictionary(Of String, Object)
             For Each literal As Match In Regex.Matches(text.Substring(procCall.Length), "\G\s*(?:N?'((?:[^']|'')*)'|([-+]?\d+(?:\.\d+)?))\s*(?:,|$)", RegexOptions.IgnoreCase)
                 args.Add(CStr(args.Count), If(literal.Groups(1).Success, CObj(literal.Groups(1).Value.Replace("''", "'")), If(literal.Groups(2).Value.Contains("."), CObj(Double.Parse(literal.Groups(2).Value, Globalization.CultureInfo.InvariantCulture)), CObj(Long.Parse(literal.Groups(2).Value)))))
             Next
-            CallProcedure(procCall.Groups(1).Value, args, w, doneToken)
+            CallProcedure(definition, args, w, doneToken)
         Else
             RunSql(text, values, w, doneToken)
         End If
@@ -230,9 +233,7 @@ Module SqlServer
     End Function
 
     ' Binds each declared parameter by position (keys "0", "1", ...) or by name; one not given is NULL.
-    Private Sub CallProcedure(ByVal name As String, ByVal args As Dictionary(Of String, Object), ByVal w As TokenWriter, ByVal doneToken As Byte)
-        Dim definition() As String = ProcedureDefinition(name)
-        If definition Is Nothing Then Throw New ArgumentException("Could not find stored procedure '" & name & "'.")
+    Private Sub CallProcedure(ByVal definition() As String, ByVal args As Dictionary(Of String, Object), ByVal w As TokenWriter, ByVal doneToken As Byte)
         Dim bound As New Dictionary(Of String, Object)
         Dim declared() As String = definition(0).Split({","c}, StringSplitOptions.RemoveEmptyEntries)
         For i As Integer = 0 To declared.Length - 1

@@ -76,7 +76,7 @@ Public Class FileTests
         Dim ds As New DataSet()
         ds.Tables.Add(table)
         Dim report As New clsExcelReporting With {.log = New clsLog4Net}
-        report.CreateWorkSheetFromDataSetValues(ds, 0, "report", folder, 1)
+        report.CreateWorkSheetFromDataSetValues(ds, 0, "report", folder)
         Assert.Equal({vbTab & "Stock" & vbTab & "Yard", vbTab & "S-1" & vbTab & "AE", vbTab & "S-2" & vbTab & "BX"}, File.ReadAllLines(Path.Combine(folder, "report.xls")))
         ' A file that already has the bare name is deleted and nothing is written.
         File.WriteAllText(Path.Combine(folder, "again"), "")

@@ -23,7 +23,7 @@ Public Class clsExcelReporting
     ''' <param name="strDestinationFolder"></param>
     ''' <param name="startRow"></param>
     ''' <remarks></remarks>
-    Public Sub CreateWorkSheetFromDataSetValues(ByVal dsSource As DataSet, ByVal tableNumber As Integer, ByVal strfileName As String, ByVal strDestinationFolder As String, Optional ByVal startRow As Integer = 0)
+    Public Sub CreateWorkSheetFromDataSetValues(ByVal dsSource As DataSet, ByVal tableNumber As Integer, ByVal strfileName As String, ByVal strDestinationFolder As String, Optional ByVal startRow As Integer = 1)
         Dim firstRowTitle As Boolean = False
         Dim valueTable As DataTable
         Dim valueRow As DataRow

@@ -38,7 +38,7 @@ Public Class FtpTests
     Implements IClassFixture(Of FtpServerFixture)
 
     Private ReadOnly _pub As String
-    Private ReadOnly _ftp As New clsFTPS("127.0.0.1:2121/pub", "", "anonymous", "guest", 2121)
+    Private ReadOnly _ftp As New clsFTPS("127.0.0.1/pub", "", "anonymous", "guest", 2121)
 
     Public Sub New(ByVal server As FtpServerFixture)
         _pub = Path.Combine(server.Root, "pub")
@@ -52,6 +52,13 @@ Public Class FtpTests
         Dim local As String = Path.GetTempFileName()
         _ftp.DownloadFile("remote.txt", local)
         Assert.Equal("remote text", File.ReadAllText(local))
+        Dim bytes(255) As Byte
+        For i As Integer = 0 To 255
+            bytes(i) = CByte(i)
+        Next
+        File.WriteAllBytes(Path.Combine(_pub, "remote.bin"), bytes)
+        _ftp.DownloadFile("remote.bin", local)
+        Assert.Equal(bytes, File.ReadAllBytes(local))
         Dim folder As String = Path.GetDirectoryName(local) & "/"
         File.WriteAllText(folder & "upload.txt", "uploaded")
         Assert.True(_ftp.UploadFile(folder, "upload.txt"))

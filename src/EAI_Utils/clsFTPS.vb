@@ -17,6 +17,7 @@ Public Class clsFTPS
     Dim m_sRemoteUser As String
     Dim m_sRemotePassword As String
     Dim m_sMess As String
+    Dim m_iRemotePort As Integer
 #End Region
 
 #Region " Constructor "
@@ -28,6 +29,7 @@ Public Class clsFTPS
         m_sRemotePath = sRemotePath
         m_sRemoteUser = sRemoteUser
         m_sRemotePassword = sRemotePassword
+        m_iRemotePort = iRemotePort
     End Sub
 #End Region
 
@@ -85,7 +87,7 @@ Public Class clsFTPS
             ' handshake.
             ServicePointManager.ServerCertificateValidationCallback = AddressOf MyCertValidationCb
             Dim ftpRequest As FtpWebRequest
-            ftpRequest = FtpWebRequest.Create("ftp://" & m_sRemoteHost & "/" & fileUrl)
+            ftpRequest = FtpWebRequest.Create(FtpUri(fileUrl))
             ftpRequest.Credentials = New NetworkCredential(m_sRemoteUser, m_sRemotePassword)
             ftpRequest.Method = WebRequestMethods.Ftp.GetFileSize
             ftpRequest.KeepAlive = True
@@ -104,6 +106,7 @@ Public Class clsFTPS
             Dim sMessage As String = ex.Message & " - " & ex.StackTrace
             Throw
         Finally
+            If Not (ftpResp Is Nothing) Then ftpResp.Close()
         End Try
     End Function
 
@@ -112,19 +115,16 @@ Public Class clsFTPS
     ''' </summary>
     Public Function DownloadFile(ByVal fileUrl As String, ByVal local_filename As String) As Integer
         Dim iResult As Integer
+        Dim ftpRes As FtpWebResponse = Nothing
         Try
             Me.log = New clsLog4Net()
             ServicePointManager.ServerCertificateValidationCallback = AddressOf MyCertValidationCb
 
-            Dim ftpRes As FtpWebResponse
             Dim ftp As FtpWebRequest
             Dim ftpStream As System.IO.Stream
-            Dim reader As StreamReader
-            Dim writer As StreamWriter
-            Dim i As Integer
 
 
-            ftp = FtpWebRequest.Create("ftp://" & m_sRemoteHost & "/" & fileUrl)
+            ftp = FtpWebRequest.Create(FtpUri(fileUrl))
 
             Dim isSslEnabled As Integer = ConfigurationManager.AppSettings("SslEnabled")
             If isSslEnabled = 1 Then ftp.EnableSsl = True
@@ -135,22 +135,16 @@ Public Class clsFTPS
             ftpRes = CType(ftp.GetResponse, FtpWebResponse)
 
             ftpStream = ftpRes.GetResponseStream
-            ' File.CreateText overwrites an existing local file. The content is copied as
-            ' characters: StreamReader decodes it and the writer re-encodes it as UTF-8.
-            writer = File.CreateText(local_filename)
-            reader = New StreamReader(ftpStream)
-
-            While Not reader.EndOfStream
-                i = reader.Read
-                writer.Write(ChrW(i))
-            End While
-
-            writer.Close()
+            ' File.Create overwrites an existing local file. The bytes are copied unchanged.
+            Using writer As FileStream = File.Create(local_filename)
+                Call New clsStream().CopyData(ftpStream, writer)
+            End Using
             ftpStream.Close()
         Catch ex As Exception
             Dim sMessage As String = ex.Message & " - " & ex.StackTrace
             Throw
         Finally
+            If Not (ftpRes Is Nothing) Then ftpRes.Close()
         End Try
 
         Return iResult
@@ -170,7 +164,7 @@ Public Class clsFTPS
             ServicePointManager.ServerCertificateValidationCallback = AddressOf MyCertValidationCb
 
             ' The remote name is the local file name placed at the server root.
-            ftpReq = FtpWebRequest.Create("ftp://" + m_sRemoteHost + "/" + local_fileName)
+            ftpReq = FtpWebRequest.Create(FtpUri(local_fileName))
             ftpReq.Method = WebRequestMethods.Ftp.UploadFile
             Dim mynetworkCredentials As New NetworkCredential(m_sRemoteUser, m_sRemotePassword)
             ftpReq.Credentials = mynetworkCredentials
@@ -235,7 +229,7 @@ Public Class clsFTPS
 
             Dim ftpReq As FtpWebRequest
 
-            ftpReq = FtpWebRequest.Create("ftp://" & m_sRemoteHost & "/*" & Extension)
+            ftpReq = FtpWebRequest.Create(FtpUri("*" & Extension))
 
             ftpReq.Credentials = New NetworkCredential(m_sRemoteUser, m_sRemotePassword)
             ftpReq.Method = WebRequestMethods.Ftp.ListDirectory
@@ -264,6 +258,7 @@ Public Class clsFTPS
             Dim sMessage As String = ex.Message & " - " & ex.StackTrace
             Throw
         Finally
+            If Not (ftpResp Is Nothing) Then ftpResp.Close()
         End Try
     End Function
     Public Function DeleteFile(ByVal fileUrl As String) As Boolean
@@ -272,7 +267,7 @@ Public Class clsFTPS
             ServicePointManager.ServerCertificateValidationCallback = AddressOf MyCertValidationCb
 
             Dim ftpRequest As FtpWebRequest
-            ftpRequest = FtpWebRequest.Create("ftp://" & m_sRemoteHost & "/" & fileUrl)
+            ftpRequest = FtpWebRequest.Create(FtpUri(fileUrl))
             Dim isSslEnabled As Integer = ConfigurationManager.AppSettings("SslEnabled")
             If isSslEnabled = 1 Then ftpRequest.EnableSsl = True
             ftpRequest.Credentials = New NetworkCredential(m_sRemoteUser, m_sRemotePassword)
@@ -280,7 +275,7 @@ Public Class clsFTPS
             ftpRequest.Proxy = Nothing
             ' Any failure, such as a missing file, throws here, so True is returned only after the
             ' server accepts the delete.
-            ftpRequest.GetResponse()
+            ftpRequest.GetResponse().Close()
 
             Return True
         Catch ex As Exception
@@ -288,6 +283,15 @@ Public Class clsFTPS
             Throw
         Finally
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The address of a path on the host, on the constructor's port when one was given.
+    ''' </summary>
+    Private Function FtpUri(ByVal path As String) As Uri
+        Dim builder As New UriBuilder("ftp://" & m_sRemoteHost & "/" & path)
+        If m_iRemotePort > 0 Then builder.Port = m_iRemotePort
+        Return builder.Uri
     End Function
 
     Public Function MyCertValidationCb(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean

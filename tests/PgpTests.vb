@@ -60,6 +60,13 @@ Public Class PgpTests
         Assert.False(File.Exists(plain))
         clsPGPCrypto.ExecuteCommand(_pgp, clsPGPCrypto.BuildPGPDecryptCommand(plain & ".pgp", plain, "secret"))
         Assert.Equal("assignment 2", File.ReadAllText(plain))
+        ' The passphrase reaches the program on its standard input, never in its arguments.
+        Dim program As String = Path.Combine(_folder, "record.sh")
+        File.WriteAllText(program, "#!/bin/sh" & vbLf & "echo ""$@"" > ""$0.args""; cat > ""$0.in""" & vbLf)
+        Process.Start("chmod", "+x " & program).WaitForExit()
+        clsPGPCrypto.ExecuteCommand(program, clsPGPCrypto.BuildPGPDecryptCommand("a.pgp", "a.txt", "se\cr""et\"))
+        Assert.Equal("--decrypt a.pgp --passphrase-fd 0 -o a.txt --overwrite remove" & vbLf, File.ReadAllText(program & ".args"))
+        Assert.Equal("se\cr""et\" & vbLf, File.ReadAllText(program & ".in"))
     End Sub
 
     <Fact>

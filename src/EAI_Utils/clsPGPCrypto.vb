@@ -17,7 +17,7 @@ Public Module clsPGPCrypto
         sb.Append(" --decrypt ")
         sb.Append(QuoteArgument(filePath))
         sb.Append("  --passphrase ")
-        ' The passphrase is placed on the command line in plain text.
+        ' ExecuteCommand takes the passphrase off the command line and writes it to the program.
         sb.Append(QuoteArgument(passPhrase))
         sb.Append(" -o ")
         sb.Append(" ")
@@ -68,13 +68,20 @@ Public Module clsPGPCrypto
 
     ''' <summary>
     ''' Does nothing when the options are empty. It waits at most ten seconds and reports neither
-    ''' the exit code nor whether the process finished.
+    ''' the exit code nor whether the process finished. A quoted --passphrase is replaced by
+    ''' --passphrase-fd 0 and written to the program's standard input, so no process listing shows it.
     ''' </summary>
     Public Sub ExecuteCommand(ByVal ExeFilePath As String, ByVal commandOptions As String)
 
         Dim psi As ProcessStartInfo
+        Dim passPhrase As Match = Regex.Match(If(commandOptions, ""), " --passphrase ""((?:[^""\\]|\\.)*)""")
 
         psi = New ProcessStartInfo(ExeFilePath, commandOptions)
+        If passPhrase.Success Then
+            psi.Arguments = commandOptions.Remove(passPhrase.Index, passPhrase.Length).Insert(passPhrase.Index, " --passphrase-fd 0")
+            psi.UseShellExecute = False
+            psi.RedirectStandardInput = True
+        End If
 
         Dim TesterExitCode As Integer = 2
         Dim timeOutValue As Integer = 5
@@ -86,6 +93,11 @@ Public Module clsPGPCrypto
                 psi.CreateNoWindow = True
 
                 Dim p As Process = Process.Start(psi)
+                If passPhrase.Success Then
+                    ' Undoes QuoteArgument: a run of backslashes before a quote or the end is halved.
+                    p.StandardInput.WriteLine(Regex.Replace(passPhrase.Groups(1).Value, "(\\+)(""|$)", Function(m) New String("\"c, m.Groups(1).Length \ 2) & m.Groups(2).Value))
+                    p.StandardInput.Close()
+                End If
                 p.WaitForExit(10000)
                 p.Dispose()
 

@@ -3,7 +3,9 @@
 '   -e FILE -r KEY -o OUT [--input-cleanup wipe]                    encrypt FILE for KEY
 '   -es FILE -r KEY --passphrase P -o OUT [--input-cleanup wipe]    also sign with the secret key
 '   --decrypt FILE --passphrase P -o OUT --overwrite remove         decrypt FILE, replacing OUT
-' It exits with gpg's exit code; wipe removes FILE after success.
+' --passphrase-fd 0 in place of --passphrase P reads P from the first line of standard input, and
+' the passphrase reaches gpg on its standard input. It exits with gpg's exit code; wipe removes FILE
+' after success.
 Module Pgp
 
     Function Main(ByVal args() As String) As Integer
@@ -12,7 +14,8 @@ Module Pgp
             options(args(i)) = args(i + 1)
         Next
         Dim gpg As New List(Of String) From {"--batch", "--yes", "--trust-model", "always", "-o", options("-o")}
-        If options.ContainsKey("--passphrase") Then gpg.AddRange({"--pinentry-mode", "loopback", "--passphrase", options("--passphrase")})
+        If options.ContainsKey("--passphrase-fd") Then options("--passphrase") = Console.In.ReadLine()
+        If options.ContainsKey("--passphrase") Then gpg.AddRange({"--pinentry-mode", "loopback", "--passphrase-fd", "0"})
         Dim input As String
         If options.ContainsKey("--decrypt") Then
             input = options("--decrypt")
@@ -24,7 +27,9 @@ Module Pgp
         End If
         gpg.Add(input)
         Dim quoted = gpg.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """")
-        Dim run As Process = Process.Start(New ProcessStartInfo("gpg", String.Join(" ", quoted)) With {.UseShellExecute = False})
+        Dim run As Process = Process.Start(New ProcessStartInfo("gpg", String.Join(" ", quoted)) With {.UseShellExecute = False, .RedirectStandardInput = True})
+        If options.ContainsKey("--passphrase") Then run.StandardInput.WriteLine(options("--passphrase"))
+        run.StandardInput.Close()
         run.WaitForExit()
         If run.ExitCode = 0 AndAlso options.ContainsKey("--input-cleanup") Then IO.File.Delete(input)
         Return run.ExitCode

@@ -77,7 +77,10 @@ Public Class FileTests
         ds.Tables.Add(table)
         Dim report As New clsExcelReporting With {.log = New clsLog4Net}
         report.CreateWorkSheetFromDataSetValues(ds, 0, "report", folder)
-        Assert.Equal({vbTab & "Stock" & vbTab & "Yard", vbTab & "S-1" & vbTab & "AE", vbTab & "S-2" & vbTab & "BX"}, File.ReadAllLines(Path.Combine(folder, "report.xls")))
+        Assert.Equal({"Stock" & vbTab & "Yard", "S-1" & vbTab & "AE", "S-2" & vbTab & "BX"}, File.ReadAllLines(Path.Combine(folder, "report.xls")))
+        ' Data rows follow the titles wherever startRow puts them.
+        report.CreateWorkSheetFromDataSetValues(ds, 0, "third", folder, 3)
+        Assert.Equal({vbTab, vbTab, "Stock" & vbTab & "Yard", "S-1" & vbTab & "AE", "S-2" & vbTab & "BX"}, File.ReadAllLines(Path.Combine(folder, "third.xls")))
         ' A file that already has the bare name is deleted and nothing is written.
         File.WriteAllText(Path.Combine(folder, "again"), "")
         report.CreateWorkSheetFromDataSetValues(ds, 0, "again", folder, 1)

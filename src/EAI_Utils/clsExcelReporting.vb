@@ -47,12 +47,10 @@ Public Class clsExcelReporting
             oBooks = oExcel.Workbooks.Add
             oSheet = oBooks.ActiveSheet
             For Each valueColumn In valueTable.Columns
-                ' Every column is counted, ID included, so ID leaves an empty sheet column. If ID
-                ' is first, titles and data start in column B.
-                iColumn = iColumn + 1
+                ' Only the columns other than ID are counted, so ID leaves no empty sheet column.
                 If valueColumn.ColumnName <> "ID" Then
-                    ' Titles go to row startRow, but data rows always start at row 2 whatever
-                    ' startRow is.
+                    iColumn = iColumn + 1
+                    ' Titles go to row startRow and data rows follow it.
                     oExcel.Cells(startRow, iColumn) = valueColumn.ColumnName
                     oExcel.ActiveCell.Font.Bold = True
                 End If
@@ -63,10 +61,11 @@ Public Class clsExcelReporting
                 iRow = iRow + 1
                 iColumn = 0
                 For Each valueColumn In valueTable.Columns
-                    iColumn = iColumn + 1
                     If valueColumn.ColumnName <> "ID" Then
-                        ' DataRow n goes to sheet row n + 1, so the third row lands in row 4.
-                        oExcel.Cells(iRow + 1, iColumn) = valueRow(valueColumn.ColumnName)
+                        iColumn = iColumn + 1
+                        ' DataRow n goes to sheet row startRow + n, so with titles in row 1 the
+                        ' third row lands in row 4.
+                        oExcel.Cells(startRow + iRow, iColumn) = valueRow(valueColumn.ColumnName)
                     End If
                 Next
             Next
@@ -76,7 +75,6 @@ Public Class clsExcelReporting
             oExcel.DisplayAlerts = False
             oBooks.SaveCopyAs(strDestinationFolder & "\" & strfileName + ".xls")
             oBooks.Close()
-            oExcel.Quit()
             releaseObject(oSheet)
             releaseObject(oBooks)
 
@@ -87,6 +85,11 @@ Public Class clsExcelReporting
             Else
                 log.LogError(ex.ToString)
             End If
+        Finally
+            ' Excel quits and is released on every path, so no hidden Excel process stays running.
+            oExcel.DisplayAlerts = False
+            oExcel.Quit()
+            releaseObject(oExcel)
         End Try
 
     End Sub

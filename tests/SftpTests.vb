@@ -23,6 +23,10 @@ Public Class SftpTests
         sftp.HostKey = "C:\keys\id.ppk"
         sftp.SetServerConnection(ProtocolConnectionFormat.SFTPWithPrivatekey)
         Assert.Equal("sftp://user@host  -privatekey=""C:\keys\id.ppk""", sftp.ServerConnection)
+        sftp.Username = "dom/user@corp"
+        sftp.Password = "p@ss:w/rd"
+        sftp.SetServerConnection(ProtocolConnectionFormat.SFTPNoHostKey)
+        Assert.Equal("sftp://dom%2Fuser%40corp:p%40ss%3Aw%2Frd@host", sftp.ServerConnection)
     End Sub
 
     <Fact>
@@ -51,6 +55,7 @@ Public Class SftpTests
     End Sub
     <Fact>
     Public Sub TransfersCheckTheirPathsAndStartTheBatch()
+        If Directory.Exists("sftp/transfer") Then Directory.Delete("sftp/transfer", True)
         Directory.CreateDirectory("sftp/transfer/Scripts")
         Dim sftp As New clsSFTP(ProtocolConnectionFormat.SFTPNoHostKey, "host", "user", "pw", "/in/", "C:\out\", "sftp\transfer\winscp.com", 0, 0)
         sftp.UploadFile("C:\out\my file.txt")
@@ -61,5 +66,7 @@ Public Class SftpTests
         Assert.Matches("~SFTP ShellRun .*Upload[0-9a-f-]{36}\.bat", log)
         Assert.Contains("~ClsSFTP UploadFilePath contains control characters: C:\out\a b.txt", log)
         Assert.Contains("~ClsSFTP DownloadFiles skipped file name: ..\b.txt", log)
+        sftp.UploadFile("C:\in dir\a.txt")
+        Assert.Contains(Directory.GetFiles("sftp/transfer/Scripts", "Upload*.txt").SelectMany(Function(f) File.ReadAllLines(f)), Function(line) line.StartsWith("put ""C:\in dir\a.txt"""))
     End Sub
 End Class

@@ -85,23 +85,28 @@ Public Class clsSFTP
     ''' <summary>
     ''' Reads the Host, Username, Password and HostKey properties, so those must be set first.
     ''' Changing them later does not rebuild the string until this is called again. A value outside
-    ''' these four cases leaves ServerConnection unchanged.
+    ''' these four cases leaves ServerConnection unchanged. The user name and password are
+    ''' percent-encoded, as a session URL needs for characters such as @, : and /.
     ''' </summary>
     Public Sub SetServerConnection(ByVal protocolConnFormat As ProtocolConnectionFormat)
 
         Select Case protocolConnFormat
             Case ProtocolConnectionFormat.SFTPWithHostKey
-                _serverConnection = "sftp://" & Username & ":" & Password & "@" & Host & "  -hostkey=""" & HostKey & """"
+                _serverConnection = "sftp://" & UrlEncode(Username) & ":" & UrlEncode(Password) & "@" & Host & "  -hostkey=""" & HostKey & """"
             Case ProtocolConnectionFormat.SFTPNoHostKey
-                _serverConnection = "sftp://" & Username & ":" & Password & "@" & Host
+                _serverConnection = "sftp://" & UrlEncode(Username) & ":" & UrlEncode(Password) & "@" & Host
             Case ProtocolConnectionFormat.SFTPNoPasswordNoHostkey
-                _serverConnection = "sftp://" & Username & "@" & Host
+                _serverConnection = "sftp://" & UrlEncode(Username) & "@" & Host
             ' In this format HostKey is passed as a private key file, not as a host key.
             Case ProtocolConnectionFormat.SFTPWithPrivatekey
-                _serverConnection = "sftp://" & Username & "@" & Host & "  -privatekey=""" & HostKey & """"
+                _serverConnection = "sftp://" & UrlEncode(Username) & "@" & Host & "  -privatekey=""" & HostKey & """"
         End Select
 
     End Sub
+
+    Private Shared Function UrlEncode(ByVal value As String) As String
+        Return Uri.EscapeDataString(If(value, ""))
+    End Function
 
     Public ReadOnly Property ServerConnection As String
         Get
@@ -244,8 +249,8 @@ Public Class clsSFTP
     ''' <summary>
     ''' The batch switches to the client's drive and folder first, because the script and log paths
     ''' in execParam are relative (.\Scripts\, .\Logs\). Any exit code of 1 or higher takes the
-    ''' error branch; both branches only echo a message. Returns the full path, which Process needs
-    ''' to start it.
+    ''' error branch, which echoes its message and exits with 1; the other echoes and exits with 0.
+    ''' Returns the full path, which Process needs to start it.
     ''' </summary>
     Public Function GenerateBatchFile(ByVal batchTitle As String, ByVal execParam As String, ByVal successMsg As String, ByVal errMsg As String) As String
 
@@ -263,7 +268,7 @@ Public Class clsSFTP
             writer.WriteLine("exit")
             writer.WriteLine(":error")
             writer.WriteLine("echo " & errMsg)
-            writer.WriteLine("exit")
+            writer.WriteLine("exit 1")
             writer.Close()
         Catch ex As Exception
             log.LogError("~ClsSFTP GenerateBatchFile" & ex.Message & " " & ex.StackTrace)
@@ -274,7 +279,7 @@ Public Class clsSFTP
 
     ''' <summary>
     ''' Rejects control characters, since a CR or LF in a path would split it into extra script
-    ''' lines. A space in the part after the last backslash, or any double quote, wraps the path in
+    ''' lines. A space anywhere in the path, or any double quote, wraps the path in
     ''' quotes with inner quotes doubled: C:\in\my file.txt becomes "C:\in\my file.txt".
     ''' </summary>
     Private Function HandleCharsSpaces(ByVal fullpath As String) As String
@@ -285,7 +290,7 @@ Public Class clsSFTP
             End If
         Next
         uniqueName = Right(fullpath, Len(fullpath) - fullpath.LastIndexOf("\") - 1)
-        If uniqueName.Contains(" ") OrElse fullpath.Contains("""") Then
+        If fullpath.Contains(" ") OrElse fullpath.Contains("""") Then
             fullpath = """" & fullpath.Replace("""", """""") & """"
         End If
         Return fullpath
@@ -464,9 +469,10 @@ Public Class clsSFTP
     ''' <summary>
     ''' Returns the path of the XML log the client wrote for the ls command; GetFileSize,
     ''' GetFileTimeStamp, GetFileList and GetRecentFilesList read that file. If no log appears, the
-    ''' whole listing is run again and that run's path is returned.
+    ''' whole listing is run once more and that run's path is returned, whether or not its log
+    ''' exists.
     ''' </summary>
-    Public Function GetFileInfo(ByVal fileExtMask As String) As String
+    Public Function GetFileInfo(ByVal fileExtMask As String, Optional ByVal retries As Integer = 1) As String
 
         Dim connect As String = "open " & ServerConnection
         Dim options() As String = {"option batch abort", "option confirm off", "option reconnecttime 120"}
@@ -490,8 +496,8 @@ Public Class clsSFTP
 
         ShellRun(batchFilename, True)
 
-        If Not File.Exists(logFilePath) Then
-            logFilePath = GetFileInfo(fileExtMask)
+        If Not File.Exists(logFilePath) And retries > 0 Then
+            logFilePath = GetFileInfo(fileExtMask, retries - 1)
         End If
 
         Return logFilePath
@@ -655,10 +661,13 @@ Public Class clsSFTP
     End Function
 
     ''' <summary>
-    ''' Waits by reading the client's redirected output to its end and discarding it. Draining the
-    ''' pipe also keeps the child from blocking on a full output buffer.
+    ''' Waits by reading the client's redirected output to its end. Draining the pipe also keeps
+    ''' the child from blocking on a full output buffer. A failed start is logged; a run that ends
+    ''' with a non-zero exit code throws with its output, so a failed transfer reaches the caller.
     ''' </summary>
     Private Sub ShellRun(ByVal fileToRun As String, ByVal blnMakeSynchronous As Boolean)
+        Dim intExitCode As Integer = 0
+        Dim output As New StringBuilder()
 
         Try
 
@@ -676,11 +685,15 @@ Public Class clsSFTP
                 With objBatchProcess.StandardOutput
                     intCharHolder = .Read()
                     Do While intCharHolder <> -1
+                        output.Append(ChrW(intCharHolder))
                         intCharHolder = .Read()
                     Loop
                 End With
+                objBatchProcess.WaitForExit()
+                intExitCode = objBatchProcess.ExitCode
 
             End If
+            objBatchProcess.Dispose()
 
         Catch ex As Exception
 
@@ -693,6 +706,7 @@ Public Class clsSFTP
             clsFileUtils.ClearTempFileByExtension(extensions, _winscpScriptPath, 30, "M", fileToRun)
 
         End Try
+        If intExitCode <> 0 Then Throw New Exception("~SFTP ShellRun " & fileToRun & " exited with code " & intExitCode & ": " & output.ToString())
 
     End Sub
 #End Region

@@ -76,5 +76,7 @@ Public Class DupCheckTests
         Assert.Contains(",'87654321','45',", lastCall())
         Check(Assignment("STOCK_NUMBER", "ALT-9"))
         Assert.Contains(",'98765432','7',", lastCall())
+        ' An assignment that is no XML answers with the error, not Nothing.
+        Assert.StartsWith("-1|TE - Dup Check Error: ", Check("<ASSIGNMENT>"))
     End Sub
 End Class

@@ -779,6 +779,7 @@ Public Class clsDupCheck
         Catch ex As Exception
 
             Log.LogError("TE - Dup Check Error: " & ex.Message & " " & ex.StackTrace)
+            funreturnval = "-1|" & "TE - Dup Check Error: " & ex.Message
 
         End Try
 

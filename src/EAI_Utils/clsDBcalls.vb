@@ -13,15 +13,18 @@ Public Class clsDBcalls
 
     Public Function OpenDB(ByVal connstring As String, ByRef conn As SqlConnection, ByRef sMethod As String) As Boolean
         Dim iRetries As Integer = 0
+        Dim iErrNum As Integer = 0
 
-        ' Err.Number feeds CheckDBTimeout, which decides whether a failed open is tried again.
-        Do While CheckDBTimeout(iRetries, Err.Number)
+        ' The number of the last failure feeds CheckDBTimeout, which decides whether a failed open
+        ' is tried again.
+        Do While CheckDBTimeout(iRetries, iErrNum)
             Try
                 conn = New SqlConnection(connstring)
                 conn.Open()
 
                 Return True
             Catch ex As Exception
+                iErrNum = ErrorNumber(ex)
                 log.LogError("Open DB Error: " & ex.Message & " " & ex.StackTrace)
             End Try
         Loop
@@ -41,7 +44,8 @@ Public Class clsDBcalls
 
     ''' <summary>
     ''' The first call always allows an attempt. Later calls retry only while ErrNum equals the
-    ''' checked code, up to 9 attempts in all, and stop on any other code.
+    ''' checked code, the timeout that ErrorNumber reports, up to 9 attempts in all, and stop on
+    ''' any other code.
     ''' </summary>
     Private Function CheckDBTimeout(ByRef iRetries As Integer, ByRef ErrNum As Integer) As Boolean
         If iRetries = 0 Then
@@ -59,6 +63,14 @@ Public Class clsDBcalls
         End If
     End Function
 
+    ''' <summary>
+    ''' The OLE DB timeout code for a SqlClient timeout (error number -2), else Err's number.
+    ''' </summary>
+    Private Function ErrorNumber(ByVal ex As Exception) As Integer
+        If TypeOf ex Is SqlException AndAlso CType(ex, SqlException).Number = -2 Then Return -2147217871
+        Return Err.Number
+    End Function
+
 
     Public Function funReturnDataSet(ByVal sql As String) As System.Data.DataSet
         Dim connString As String
@@ -70,11 +82,12 @@ Public Class clsDBcalls
     Public Function funReturnDataSet(ByVal connString As String, ByVal sql As String) As System.Data.DataSet
         Dim oConn As SqlConnection
         Dim iRetries As Integer = 0
+        Dim iErrNum As Integer = 0
         ' Created before the loop, so a failed open or exhausted retries return an empty DataSet.
         ' Callers can't tell that from a query with no rows.
         Dim ds As New DataSet
 
-        Do While CheckDBTimeout(iRetries, Err.Number)
+        Do While CheckDBTimeout(iRetries, iErrNum)
             Try
 
                 If OpenDB(connString, oConn, "Load") = False Then Exit Do
@@ -87,6 +100,7 @@ Public Class clsDBcalls
                 da.Fill(ds)
                 Return ds
             Catch ex As Exception
+                iErrNum = ErrorNumber(ex)
                 log.LogError("funreturn Dataset Error: " & ex.Message & " " & ex.StackTrace & ", sql =  " & sql)
             Finally
                 ' Finally also runs after Return ds, so the connection closes once Fill is done.
@@ -101,9 +115,10 @@ Public Class clsDBcalls
     Public Function funReturnDataSetWithSP(ByVal connString As String, ByVal storedProcName As String, ByVal sqlParams As List(Of SqlParameter)) As System.Data.DataSet
         Dim oConn As SqlConnection
         Dim iRetries As Integer = 0
+        Dim iErrNum As Integer = 0
         Dim ds As New DataSet
 
-        Do While CheckDBTimeout(iRetries, Err.Number)
+        Do While CheckDBTimeout(iRetries, iErrNum)
             Try
 
                 If OpenDB(connString, oConn, "Load") = False Then Exit Do
@@ -126,6 +141,7 @@ Public Class clsDBcalls
                 Return ds
 
             Catch ex As Exception
+                iErrNum = ErrorNumber(ex)
                 log.LogError("funreturn Dataset Error: " & ex.Message & " " & ex.StackTrace & ", sql =  " & storedProcName)
             Finally
                 CloseDB(oConn)
@@ -147,14 +163,17 @@ Public Class clsDBcalls
     Public Function funReturnScalar(ByVal connString As String, ByVal sql As String) As String
         Dim oConn As SqlConnection
         Dim iRetries As Integer = 0
+        Dim iErrNum As Integer = 0
 
-        Do While CheckDBTimeout(iRetries, Err.Number)
+        Do While CheckDBTimeout(iRetries, iErrNum)
             Try
 
                 If OpenDB(connString, oConn, "Load") = False Then Exit Do
                 Dim oCmd As New SqlCommand(sql, oConn)
+                iErrNum = 0
                 funReturnScalar = oCmd.ExecuteScalar()
             Catch ex As Exception
+                iErrNum = ErrorNumber(ex)
                 log.LogError("funreturn Scalar Error: " & ex.Message & " " & ex.StackTrace & ", sql =  " & sql)
             Finally
                 CloseDB(oConn)
@@ -175,8 +194,9 @@ Public Class clsDBcalls
     Public Function funRunUSP(ByVal connString As String, ByVal sql As String) As Integer
         Dim oConn As SqlConnection
         Dim iRetries As Integer = 0
+        Dim iErrNum As Integer = 0
 
-        Do While CheckDBTimeout(iRetries, Err.Number)
+        Do While CheckDBTimeout(iRetries, iErrNum)
             Try
 
                 If OpenDB(connString, oConn, "Load") = False Then Exit Do
@@ -185,6 +205,7 @@ Public Class clsDBcalls
 
                 Return result
             Catch ex As Exception
+                iErrNum = ErrorNumber(ex)
                 log.LogError("funreturn Scalar Error: " & ex.Message & " " & ex.StackTrace)
             Finally
                 CloseDB(oConn)

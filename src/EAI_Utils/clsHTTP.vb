@@ -140,6 +140,7 @@ Public Class clsHTTP
             If Not objHttp Is Nothing Then
                 objHttp = Nothing
             End If
+            If Not objResp Is Nothing Then objResp.Close()
 
         End Try
 

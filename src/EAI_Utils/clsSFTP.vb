@@ -283,13 +283,11 @@ Public Class clsSFTP
     ''' quotes with inner quotes doubled: C:\in\my file.txt becomes "C:\in\my file.txt".
     ''' </summary>
     Private Function HandleCharsSpaces(ByVal fullpath As String) As String
-        Dim uniqueName As String = ""
         For Each c As Char In fullpath
             If Char.IsControl(c) Then
                 Throw New ArgumentException("Path contains control characters: " & fullpath.Replace(vbCr, " ").Replace(vbLf, " "))
             End If
         Next
-        uniqueName = Right(fullpath, Len(fullpath) - fullpath.LastIndexOf("\") - 1)
         If fullpath.Contains(" ") OrElse fullpath.Contains("""") Then
             fullpath = """" & fullpath.Replace("""", """""") & """"
         End If

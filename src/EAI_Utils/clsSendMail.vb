@@ -13,9 +13,9 @@ Public Class clsSendMail
     ''' </summary>
     Public Function sendCancelEmail(ByVal subject As String, ByVal body As String, ByVal body_format As Integer, ByVal branch As String) As String
 
-        Dim toEmailAddress As String = "EAI_Support"
-        Dim fromAddress As String = String.Empty
-        Dim strMailBody As String
+        Dim fromEmailAddress As String = "EAI_Support"
+        Dim strErrorNote As String = String.Empty
+        Dim strMailTo As String
         Dim lIndex As Integer
         Dim db As clsDBcalls
         Dim strSQL As String
@@ -27,29 +27,29 @@ Public Class clsSendMail
         Try
 
             db = New clsDBcalls
-            strMailBody = db.funReturnScalar(strSQL)
+            strMailTo = db.funReturnScalar(strSQL)
 
-            If strMailBody.Contains(",") Then
-                lIndex = strMailBody.IndexOf(",")
-                strMailBody = strMailBody.Substring(lIndex + 1)
+            If strMailTo.Contains(",") Then
+                lIndex = strMailTo.IndexOf(",")
+                strMailTo = strMailTo.Substring(lIndex + 1)
 
                 ' A value longer than two characters that contains "@" is accepted. Otherwise the
                 ' communication-info value replaces it and an error note is appended to the body.
-                If (Len(strMailBody) > 2 And strMailBody.Contains("@")) Then
+                If (Len(strMailTo) > 2 And strMailTo.Contains("@")) Then
                 Else
 
                     strSQL = "usp_EAI_Get_Communication_Info 'NORREZA', 'Assignment_Cancel_alert', 'out'"
-                    strMailBody = db.funReturnScalar(strSQL)
-                    fromAddress = "<html><head></head><body><font size=""-1"" face=""ARIAL""><br>There was an error occured when retrieving an email address for the following cancellation request."
-                    fromAddress = fromAddress & "<br>Please forward this to Support and investigate the cause of the error.<br></font> </body> </html>"
+                    strMailTo = db.funReturnScalar(strSQL)
+                    strErrorNote = "<html><head></head><body><font size=""-1"" face=""ARIAL""><br>There was an error occured when retrieving an email address for the following cancellation request."
+                    strErrorNote = strErrorNote & "<br>Please forward this to Support and investigate the cause of the error.<br></font> </body> </html>"
 
                 End If
             End If
-            ' fromAddress is still empty unless the fallback branch ran, so the body normally goes
+            ' strErrorNote is still empty unless the fallback branch ran, so the body normally goes
             ' out unchanged.
-            body = body & fromAddress
-            ' strMailBody is passed in the first position, the one SendMailByDB fills with mailTo.
-            db.funRunUSP("usp_EAI_Insert_MailOut '" & Replace(strMailBody, "'", "''") & "','" & toEmailAddress & "','" & Replace(subject, "'", "''") & "','" & Replace(body, "'", "''") & "',''")
+            body = body & strErrorNote
+            ' The recipient goes first and the sender second, in the order SendMailByDB uses.
+            db.funRunUSP("usp_EAI_Insert_MailOut '" & Replace(strMailTo, "'", "''") & "','" & fromEmailAddress & "','" & Replace(subject, "'", "''") & "','" & Replace(body, "'", "''") & "',''")
             sendCancelEmail = "0|"
             If Not db Is Nothing Then
                 db = Nothing

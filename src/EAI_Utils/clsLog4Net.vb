@@ -63,7 +63,7 @@ Public Class clsLog4Net
 
     Public Sub LogToFile(ByVal Message As String, ByVal mode As String)
 
-        Dim strFileSize As String
+        Dim strLogFolder As String
         Dim strPath As String
         Dim appendLine As String
         Dim fw As TextWriter = Nothing
@@ -72,11 +72,11 @@ Public Class clsLog4Net
             ' One file per day is named prefix + yyMMdd + ".log". The path gets a trailing
             ' backslash when it lacks one.
             strPath = ConfigurationManager.AppSettings("Log_File_Prefix") & Format(Now, "yyMMdd")
-            strFileSize = ConfigurationManager.AppSettings("Log_File_Path")
-            If Right(strFileSize, 1) <> "\" Then
-                strFileSize &= "\"
+            strLogFolder = ConfigurationManager.AppSettings("Log_File_Path")
+            If Right(strLogFolder, 1) <> "\" Then
+                strLogFolder &= "\"
             End If
-            strPath = strFileSize & strPath & ".log"
+            strPath = strLogFolder & strPath & ".log"
             appendLine = Now & " - [" & mode & "] - " & Message
             fw = TextWriter.Synchronized(File.AppendText(strPath))
             fw.WriteLine(appendLine)

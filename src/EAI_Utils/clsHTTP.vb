@@ -98,7 +98,6 @@ Public Class clsHTTP
 
         Dim objHttp As HttpWebRequest = Nothing
         Dim objResp As HttpWebResponse = Nothing
-        Dim tmpResponse As String
 
         Try
 
@@ -125,9 +124,7 @@ Public Class clsHTTP
             objResp = DirectCast(objHttp.GetResponse(), HttpWebResponse)
             ' The response is decoded as ASCII, so non-ASCII characters in it come back as "?".
             Dim sr As New System.IO.StreamReader(objResp.GetResponseStream(), System.Text.Encoding.ASCII)
-            tmpResponse = sr.ReadToEnd()
-
-            funSendHTTPRequest = tmpResponse
+            funSendHTTPRequest = sr.ReadToEnd()
 
         Catch ex As Exception
 

@@ -83,9 +83,6 @@ Public Module clsPGPCrypto
             psi.RedirectStandardInput = True
         End If
 
-        Dim TesterExitCode As Integer = 2
-        Dim timeOutValue As Integer = 5
-
         Try
 
             If Not String.IsNullOrEmpty(commandOptions) Then

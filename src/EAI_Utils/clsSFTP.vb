@@ -201,8 +201,7 @@ Public Class clsSFTP
     ''' create folders.
     ''' </summary>
     Public Shared Sub WriteLog(ByVal LogFile As String, ByVal msg As String)
-        Dim strFileName As String = LogFile
-        Dim stream As FileStream = New FileStream("C:\eai\logs\" & strFileName, FileMode.Append, FileAccess.Write)
+        Dim stream As FileStream = New FileStream("C:\eai\logs\" & LogFile, FileMode.Append, FileAccess.Write)
         Dim writer As StreamWriter = New StreamWriter(stream)
         writer.WriteLine("Time: " & DateTime.Now)
         writer.WriteLine(msg)
@@ -391,7 +390,6 @@ Public Class clsSFTP
         Dim connect As String = "open " & ServerConnection
         Dim options() As String = {"option batch abort", "option confirm off", "option reconnecttime 120"}
         Dim commands As New List(Of String)
-        Dim [resume] As New StringBuilder()
         Dim commandString As String = String.Empty
         Dim resumeString As String = String.Empty
 
